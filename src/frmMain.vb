@@ -233,13 +233,12 @@ Public Class frmMain
         ' it passes the last hit. Example: in "id = ID" with "id", hits are at 0 and 5; firstindex
         ' goes 0, 1, 6 and stops because 6 > 5.
         While firstindex <= lastindex
-            rtb2.Find(searchtext, firstindex, RTBLength, RichTextBoxFinds.None)
-            rtb.SelectionStart = rtb2.SelectionStart
-            rtb.SelectionLength = rtb2.SelectionLength
-            rtb.SelectionFont = x
+            ' Find's result is used rather than the selection it makes, which not every runtime sets.
+            rtb.SelectionStart = rtb2.Find(searchtext, firstindex, RTBLength, RichTextBoxFinds.None)
             ' The highlight is set to the term's length rather than relying on the length Find
             ' selected.
             rtb.SelectionLength = searchtext.Length
+            rtb.SelectionFont = x
             rtb.SelectionColor = Color.Black
             rtb.SelectionBackColor = Color.Yellow
             firstindex = rtb2.Text.IndexOf(searchtext, firstindex) + 1
