@@ -299,8 +299,9 @@ Public Class TdsSession
         mOut.Write(CUShort(reader.FieldCount))
         For i As Integer = 0 To reader.FieldCount - 1
             types(i) = reader.GetFieldType(i)
+            ' User type 0; flags: nullable, updatability unknown (so no DataColumn is read-only).
             mOut.Write(0UI)
-            mOut.Write(CUShort(1))
+            mOut.Write(CUShort(&H9))
             Select Case Type.GetTypeCode(types(i))
                 Case TypeCode.Int16 : mOut.Write(New Byte() {&H26, 2})
                 Case TypeCode.Int32 : mOut.Write(New Byte() {&H26, 4})
