@@ -3,6 +3,10 @@
 # background (log in /tmp/sqlserver-standin.log). Arguments go to the stand-in: [address [port]].
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
+if (exec 3<> "/dev/tcp/${1:-127.0.0.1}/${2:-1433}") 2> /dev/null; then
+  echo "something already listens on ${1:-127.0.0.1}:${2:-1433}"
+  exit 0
+fi
 if ! pg_isready -q -h "${PGHOST:-127.0.0.1}" -p "${PGPORT:-5432}"; then
   pg_ctlcluster "$(ls /etc/postgresql | sort -V | tail -n 1)" main start
   until pg_isready -q -h "${PGHOST:-127.0.0.1}" -p "${PGPORT:-5432}"; do sleep 1; done
