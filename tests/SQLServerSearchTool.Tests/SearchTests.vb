@@ -80,6 +80,11 @@ Public Class SearchTests
         Return title
     End Function
 
+    Private Sub Connect()
+        FillLogin(Database)
+        Assert.Null(ClickTest())
+    End Sub
+
     Private Function Search(ByVal options As String, ByVal term As String) As String()
         Find(Of TextBox)("txtSearch").Text = term
         Dim radio As RadioButton = Find(Of RadioButton)(options)
@@ -109,8 +114,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub TestWithTheRightPasswordEnablesSearching()
-        FillLogin(Database)
-        Assert.Null(ClickTest())
+        Connect()
         Assert.True(Find(Of RadioButton)("rbViews").Enabled)
         Assert.True(Find(Of TextBox)("txtSearch").Enabled)
         Assert.True(Find(Of Button)("cmdSearch").Enabled)
@@ -132,8 +136,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub EditingTheConnectionDisablesSearching()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Search("rbTables", "zebra")
         Find(Of TextBox)("txtServer").Text = "localhost"
         Assert.False(Find(Of Button)("cmdSearch").Enabled)
@@ -144,8 +147,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub TableSearchListsTablesWithTheColumnAndShowsTheirColumns()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Assert.Equal({"zoo_animal", "zoo_keeper"}, Search("rbTables", "ZEBRA"))
         Assert.Empty(Search("rbTables", "okapi"))
         Search("rbTables", "zebra")
@@ -161,8 +163,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub ViewSearchListsViewsWithTheTermAndHighlightsIt()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Assert.Equal({"herd", "stripes"}, Search("rbViews", "zebra"))
         Assert.Empty(Search("rbViews", "okapi"))
         Search("rbViews", "zebra")
@@ -171,8 +172,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub ProcedureSearchListsProceduresWithTheTermAndHighlightsIt()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Assert.Equal({"count_stripes", "feed"}, Search("rbProcedures", "Zebra"))
         Assert.Empty(Search("rbProcedures", "okapi"))
         Search("rbProcedures", "zebra")
@@ -181,8 +181,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub TriggerSearchListsTriggersWithTheTermAndHighlightsIt()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Assert.Equal({"animal_zebra", "keeper_named"}, Search("rbTriggers", "zebra").OrderBy(Function(name) name).ToArray())
         Assert.Empty(Search("rbTriggers", "okapi"))
         Search("rbTriggers", "zebra")
@@ -191,8 +190,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub ChoosingAnotherOptionClearsAndSearchesAgain()
-        FillLogin(Database)
-        ClickTest()
+        Connect()
         Search("rbTables", "zebra")
         Find(Of ListBox)("lstList").SelectedItem = "zoo_animal"
         Find(Of RadioButton)("rbViews").Checked = True
