@@ -161,31 +161,16 @@ Public Class SearchTests
         Assert.NotEqual(Color.Yellow, grid.Items(1).BackColor)
     End Sub
 
-    <Fact>
-    Public Sub ViewSearchListsViewsWithTheTermAndHighlightsIt()
+    <Theory>
+    <InlineData("rbViews", "herd|stripes", "herd", "CREATE VIEW dbo.herd AS")>
+    <InlineData("rbProcedures", "count_stripes|feed", "feed", "PROCEDURE dbo.feed(")>
+    <InlineData("rbTriggers", "animal_zebra|keeper_named", "keeper_named", "RAISE NOTICE 'Zebra'")>
+    Public Sub TextSearchListsObjectsWithTheTermAndHighlightsIt(ByVal options As String, ByVal listed As String, ByVal chosen As String, ByVal shown As String)
         Connect()
-        Assert.Equal({"herd", "stripes"}, Search("rbViews", "zebra"))
-        Assert.Empty(Search("rbViews", "okapi"))
-        Search("rbViews", "zebra")
-        Assert.StartsWith("CREATE VIEW dbo.herd AS", ShowText("herd"))
-    End Sub
-
-    <Fact>
-    Public Sub ProcedureSearchListsProceduresWithTheTermAndHighlightsIt()
-        Connect()
-        Assert.Equal({"count_stripes", "feed"}, Search("rbProcedures", "Zebra"))
-        Assert.Empty(Search("rbProcedures", "okapi"))
-        Search("rbProcedures", "zebra")
-        Assert.Contains("PROCEDURE dbo.feed(", ShowText("feed"))
-    End Sub
-
-    <Fact>
-    Public Sub TriggerSearchListsTriggersWithTheTermAndHighlightsIt()
-        Connect()
-        Assert.Equal({"animal_zebra", "keeper_named"}, Search("rbTriggers", "zebra").OrderBy(Function(name) name).ToArray())
-        Assert.Empty(Search("rbTriggers", "okapi"))
-        Search("rbTriggers", "zebra")
-        Assert.Contains("RAISE NOTICE 'Zebra'", ShowText("keeper_named"))
+        Assert.Equal(listed.Split("|"c), Search(options, "Zebra").OrderBy(Function(name) name))
+        Assert.Empty(Search(options, "okapi"))
+        Search(options, "zebra")
+        Assert.Contains(shown, ShowText(chosen))
     End Sub
 
     <Fact>
