@@ -121,13 +121,26 @@ Public Class TdsSession
         Next
         mPacketSize = BitConverter.ToInt32(data, 8)
 
-        Dim settings As New NpgsqlConnectionStringBuilder(mPostgres) With {
-            .Username = user, .Password = Encoding.Unicode.GetString(scrambled)}
+        ' Windows Authentication: the SSPI token (offset and length at bytes 78 and 80) names the login,
+        ' whose PostgreSQL role this program's own login (PGUSER, PGPASSWORD) takes on.
+        Dim token As Integer = BitConverter.ToUInt16(data, 80)
+        Dim settings As New NpgsqlConnectionStringBuilder(mPostgres)
+        If token = 0 Then
+            settings.Username = user
+            settings.Password = Encoding.Unicode.GetString(scrambled)
+        End If
         If database <> "" Then settings.Database = database
         Try
+            If token > 0 Then user = WindowsLogin(Convert.ToBase64String(data, BitConverter.ToUInt16(data, 78), token))
             mConnection = New NpgsqlConnection(settings.ConnectionString)
             mConnection.Open()
-        Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is ArgumentException
+            If token > 0 Then
+                Using command As New NpgsqlCommand("SELECT set_config('role', $1, false)", mConnection)
+                    command.Parameters.Add(New NpgsqlParameter With {.Value = user})
+                    command.ExecuteNonQuery()
+                End Using
+            End If
+        Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is Security.Authentication.AuthenticationException
             WriteError(18456, 14, "Login failed for user '" & user & "'. " & ex.Message)
             WriteDone(&HFD, 2, 0, 0)
             Send()
@@ -147,6 +160,19 @@ Public Class TdsSession
         WriteDone(&HFD, 0, 0, 0)
         Send()
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Checks a Kerberos token against the keytab that KRB5_KTNAME names; returns the principal's
+    ''' name before '@'.
+    ''' </summary>
+    Private Shared Function WindowsLogin(ByVal token As String) As String
+        Using check As New Security.NegotiateAuthentication(New Security.NegotiateAuthenticationServerOptions())
+            Dim status As Security.NegotiateAuthenticationStatusCode
+            check.GetOutgoingBlob(token, status)
+            If status <> Security.NegotiateAuthenticationStatusCode.Completed Then Throw New Security.Authentication.AuthenticationException("Windows login refused: " & status.ToString())
+            Return check.RemoteIdentity.Name.Split("@"c)(0)
+        End Using
     End Function
 
     ''' <summary>

@@ -121,6 +121,18 @@ Public Class SearchTests
         Assert.True(Find(Of ListBox)("lstList").Enabled)
     End Sub
 
+    ''' <summary>
+    ''' Job 3: tests/run signs in as the Windows login searchtest (kinit) in the stand-in's realm.
+    ''' </summary>
+    <Fact>
+    Public Sub WindowsAuthenticationUsesTheSignedInLogin()
+        Find(Of TextBox)("txtServer").Text = "127.0.0.1"
+        Find(Of TextBox)("txtDatabase").Text = Database
+        Find(Of RadioButton)("rbWA").Checked = True
+        Assert.Null(ClickTest())
+        Assert.Equal({"zoo_animal", "zoo_keeper"}, Search("rbTables", "zebra"))
+    End Sub
+
     <Fact>
     Public Sub RefusedOrIncompleteLoginKeepsSearchingDisabled()
         FillLogin("wrong")
