@@ -3,7 +3,7 @@
 ' every statement to PostgreSQL through Npgsql. PostgreSQL stores and answers everything.
 '
 ' Settings, all optional: SqlServerStandIn [address [port]]; PostgreSQL is found through PGHOST and
-' PGPORT (127.0.0.1 and 5432 by default).
+' PGPORT (127.0.0.1 and 5432 by default); PGUSER and PGPASSWORD are its login for Windows logins.
 Module Program
 
     Sub Main(ByVal args As String())
@@ -12,7 +12,11 @@ Module Program
         Dim postgres As New NpgsqlConnectionStringBuilder With {
             .Host = If(Environment.GetEnvironmentVariable("PGHOST"), "127.0.0.1"),
             .Port = CInt(If(Environment.GetEnvironmentVariable("PGPORT"), "5432")),
-            .SearchPath = "dbo,public,sys"}
+            .SearchPath = "dbo,public,sys",
+            .Username = Environment.GetEnvironmentVariable("PGUSER"), .Password = Environment.GetEnvironmentVariable("PGPASSWORD")}
+        ' Windows logins open with this login of the stand-in's own: a SQL login with an empty password
+        ' must not fall back to its password.
+        Environment.SetEnvironmentVariable("PGPASSWORD", Nothing)
 
         Dim listener As New TcpListener(IPAddress.Parse(address), port)
         listener.Start()

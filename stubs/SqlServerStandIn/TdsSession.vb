@@ -122,7 +122,7 @@ Public Class TdsSession
         mPacketSize = BitConverter.ToInt32(data, 8)
 
         ' Windows Authentication: the SSPI token (offset and length at bytes 78 and 80) names the login,
-        ' whose PostgreSQL role this program's own login (PGUSER, PGPASSWORD) takes on.
+        ' whose PostgreSQL role this program's own login (in mPostgres) takes on.
         Dim token As Integer = BitConverter.ToUInt16(data, 80)
         Dim settings As New NpgsqlConnectionStringBuilder(mPostgres)
         If token = 0 Then
