@@ -115,8 +115,7 @@ Public Class SQLDataLayer
                 ' Create Parameters
                 ' Execute procedure 
             Else
-                OpenSPexec()
-                Return True
+                Return OpenSPexec()
             End If
 
         Catch ex As Exception
@@ -131,9 +130,9 @@ Public Class SQLDataLayer
     Public Sub Parameters(ByVal strNameA As String, ByVal objTypeA As SqlDbType, ByVal objValueA As Object, Optional ByVal intSizeA As Integer = 0)
         ' YOU WILL NEED TO MANUALY RUN "OpenSPexec()
         If intSizeA = 0 Then
-            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA).Value = objValueA
+            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA).Value = If(objValueA, DBNull.Value)
         Else
-            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA, intSizeA).Value = objValueA
+            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA, intSizeA).Value = If(objValueA, DBNull.Value)
         End If
     End Sub
 
@@ -173,8 +172,7 @@ Public Class SQLDataLayer
                 ' Create Parameters
                 ' Execute procedure 
             Else
-                OpenSP_NonQuery_Exec()
-                Return True
+                Return OpenSP_NonQuery_Exec()
             End If
         Catch ex As Exception
             Return False
@@ -183,15 +181,19 @@ Public Class SQLDataLayer
 
     Public Sub Parameters_NonQuery(ByVal strNameA As String, ByVal objTypeA As SqlDbType, ByVal objValueA As Object, Optional ByVal intSizeA As Integer = 0)
         ' YOU WILL NEED TO MANUALY RUN "OpenSP_NonQuery_Exec()
-        mobjCMD.Parameters.AddWithValue(strNameA, objValueA)
+        If intSizeA = 0 Then
+            mobjCMD.Parameters.Add(strNameA, objTypeA).Value = If(objValueA, DBNull.Value)
+        Else
+            mobjCMD.Parameters.Add(strNameA, objTypeA, intSizeA).Value = If(objValueA, DBNull.Value)
+        End If
     End Sub
 
     Public Function OpenSP_NonQuery_Exec() As Boolean
         Dim intRes As Integer
         Try
             intRes = 0
-            ' The connection stays open after this call until Close.
-            mobjCN.Open()
+            ' The connection stays open after this call until Close, so a later call finds it open.
+            If mobjCN.State = ConnectionState.Closed Then mobjCN.Open()
             intRes = mobjCMD.ExecuteNonQuery
             Return True
         Catch ex As Exception
@@ -224,15 +226,15 @@ Public Class SQLDataLayer
     End Sub
 
     Public Sub MoveNext()
-        ' The index may go one past the last row. mobjRow then keeps the previous row.
-        mintIndex += 1
+        ' The index may go one past the last row, and no further. mobjRow then keeps the previous row.
+        If Not EOF Then mintIndex += 1
         If Not EOF And mintRecordCount > 0 Then
             mobjRow = mobjDS.Tables("MyTable").Rows(mintIndex)
         End If
     End Sub
 
     Public Sub MovePrevious()
-        mintIndex -= 1
+        If Not BOF Then mintIndex -= 1
         If Not BOF And mintRecordCount > 0 Then
             mobjRow = mobjDS.Tables("MyTable").Rows(mintIndex)
         End If
@@ -271,8 +273,8 @@ Public Class SQLDataLayer
         End If
     End Function
 
-    Public Sub Execute(ByVal zSQL As String)
-        mobjCN.Open()
+    Public Function Execute(ByVal zSQL As String) As Boolean
+        If mobjCN.State = ConnectionState.Closed Then mobjCN.Open()
 
         Dim ocmd As New SqlCommand
         ocmd.CommandType = CommandType.Text
@@ -281,7 +283,9 @@ Public Class SQLDataLayer
         ocmd.Connection = mobjCN
         Try
             Dim nRows As Integer = ocmd.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
+            Return False
         Finally
             ' The connection is closed and dropped, so nothing else can run on this instance
             ' afterwards.
@@ -290,7 +294,7 @@ Public Class SQLDataLayer
             mobjCN = Nothing
             zSQL = Nothing
         End Try
-    End Sub
+    End Function
 
     Public Sub New(ByVal zConnString As String)
         ' The connection is only created here; it is opened later by the methods that need it.

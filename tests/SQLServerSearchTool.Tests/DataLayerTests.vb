@@ -58,27 +58,31 @@ Public Class DataLayerTests
         Assert.Equal(2, layer.RecordCount)
         layer.MoveLast()
         Assert.Equal("cat", layer.Fields("pet_name"))
+        Assert.False(New SQLDataLayer(SearchTests.ConnString).OpenSP("dbo.no_such_procedure"))
     End Sub
 
     <Fact>
     Public Sub OpenSPNonQueryRunsAProcedureForItsEffect()
         Dim layer As New SQLDataLayer(SearchTests.ConnString)
         Assert.True(layer.OpenSP_NonQuery("dbo.add_pet", True))
-        layer.Parameters_NonQuery("@id", SqlDbType.Int, 101)
-        layer.Parameters_NonQuery("@name", SqlDbType.NVarChar, "dog", 20)
+        layer.Parameters_NonQuery("@id", SqlDbType.Int, "101")
+        layer.Parameters_NonQuery("@name", SqlDbType.NVarChar, "doggy", 3)
         Assert.True(layer.OpenSP_NonQuery_Exec())
-        layer.Close()
         Assert.Equal("dog", PetName(101))
 
-        Assert.True(New SQLDataLayer(SearchTests.ConnString).OpenSP_NonQuery("dbo.remove_added_pets"))
+        ' The connection that the call above left open serves the next calls.
+        Assert.True(layer.OpenSP_NonQuery("dbo.remove_added_pets"))
         Assert.Null(PetName(101))
+        Assert.True(layer.Execute("UPDATE dbo.pet SET legs = 6 WHERE pet_id = 1"))
+        Assert.False(New SQLDataLayer(SearchTests.ConnString).OpenSP_NonQuery("dbo.no_such_procedure"))
     End Sub
 
     <Fact>
     Public Sub ExecuteRunsAStatementAndCloseEndsTheInstance()
         Dim layer As New SQLDataLayer(SearchTests.ConnString)
-        layer.Execute("UPDATE dbo.pet SET pet_name = 'bee' WHERE pet_id = 2")
+        Assert.True(layer.Execute("UPDATE dbo.pet SET pet_name = 'bee' WHERE pet_id = 2"))
         Assert.Equal("bee", PetName(2))
+        Assert.False(New SQLDataLayer(SearchTests.ConnString).Execute("UPDATE dbo.no_such_table SET legs = 1"))
 
         layer = New SQLDataLayer(SearchTests.ConnString)
         Assert.True(layer.GetRS("SELECT 1 AS one"))
