@@ -95,6 +95,7 @@ Partial Class frmMain
         Me.txtPassword.Enabled = False
         Me.txtPassword.Location = New System.Drawing.Point(80, 88)
         Me.txtPassword.Name = "txtPassword"
+        Me.txtPassword.PasswordChar = Global.Microsoft.VisualBasic.ChrW(42)
         Me.txtPassword.Size = New System.Drawing.Size(168, 20)
         Me.txtPassword.TabIndex = 3
         '

@@ -243,6 +243,7 @@ Public Class frmMain
             rtb.SelectionBackColor = Color.Yellow
             firstindex = rtb2.Text.IndexOf(searchtext, firstindex) + 1
         End While
+        rtb2.Dispose()
     End Sub
 
 #Region "Table Search Options"
@@ -303,7 +304,7 @@ Public Class frmMain
 
         sql = "SELECT TOP (100) PERCENT sys.objects.name, INFORMATION_SCHEMA.COLUMNS.COLUMN_NAME, INFORMATION_SCHEMA.COLUMNS.DATA_TYPE, " & _
               "INFORMATION_SCHEMA.COLUMNS.CHARACTER_MAXIMUM_LENGTH, INFORMATION_SCHEMA.COLUMNS.IS_NULLABLE, " & _
-              "INFORMATION_SCHEMA.COLUMNS.ORDINAL_POSITION, columns_1.is_identity FROM sys.objects INNER JOIN " & _
+              "INFORMATION_SCHEMA.COLUMNS.ORDINAL_POSITION, columns_1.is_identity, columns_1.column_id FROM sys.objects INNER JOIN " & _
               "INFORMATION_SCHEMA.COLUMNS ON sys.objects.name = INFORMATION_SCHEMA.COLUMNS.TABLE_NAME INNER JOIN " & _
               "sys.columns AS columns_1 ON sys.objects.object_id = columns_1.object_id AND INFORMATION_SCHEMA.COLUMNS.COLUMN_NAME = columns_1.name" & _
               " WHERE (sys.objects.name = N'" & lstList.SelectedItem.ToString.Replace("'", "''") & "') ORDER BY INFORMATION_SCHEMA.COLUMNS.ORDINAL_POSITION"
@@ -349,9 +350,9 @@ Public Class frmMain
                         lvwItem.Text = ""
                     End If
 
-                    ' The column's ordinal position is what gets checked against the index column
-                    ' ids.
-                    If ISIndex(pkTable, CInt(sqlDL1.Fields("ORDINAL_POSITION", Nothing).ToString)) Then
+                    ' The column's id is what gets checked against the index column ids; the ordinal
+                    ' position differs from it once a column has been dropped.
+                    If ISIndex(pkTable, CInt(sqlDL1.Fields("column_id", Nothing).ToString)) Then
                         lvwItem.SubItems.Add("YES")
                     Else
                         lvwItem.SubItems.Add("")
@@ -586,7 +587,7 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Only the text of the first returned row is read and searched.
+    ''' The text of every returned row is read and searched, as a long trigger's text comes in several rows.
     ''' </summary>
     Private Sub CheckTriggerForSearchText(ByVal zTriggerName As String)
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
@@ -600,9 +601,10 @@ Public Class frmMain
 
         Try
             sqlDL.GetRS(sql)
-            If Not sqlDL.BOF And Not sqlDL.EOF Then
-                sptext = sqlDL.Fields("text", Nothing).ToString
-            End If
+            While Not sqlDL.BOF And Not sqlDL.EOF
+                sptext &= sqlDL.Fields("text", Nothing).ToString
+                sqlDL.MoveNext()
+            End While
 
             sqlDL.Close()
             sqlDL = Nothing
@@ -623,8 +625,8 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Shows the selected trigger's text with the term highlighted. As in the search, only the
-    ''' first returned row is read.
+    ''' Shows the selected trigger's text with the term highlighted. As in the search, every returned
+    ''' row is read.
     ''' </summary>
     Private Sub PerformTriggerDetails()
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
@@ -639,9 +641,10 @@ Public Class frmMain
         Dim ex As Exception
         Try
             sqlDL.GetRS(sql)
-            If Not sqlDL.BOF And Not sqlDL.EOF Then
-                sptext = sqlDL.Fields("text", Nothing).ToString
-            End If
+            While Not sqlDL.BOF And Not sqlDL.EOF
+                sptext &= sqlDL.Fields("text", Nothing).ToString
+                sqlDL.MoveNext()
+            End While
 
             sqlDL.Close()
             sqlDL = Nothing

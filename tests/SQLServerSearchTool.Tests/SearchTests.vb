@@ -115,6 +115,7 @@ Public Class SearchTests
     <Fact>
     Public Sub TestWithTheRightPasswordEnablesSearching()
         Connect()
+        Assert.Equal("*"c, Find(Of TextBox)("txtPassword").PasswordChar)
         Assert.True(Find(Of RadioButton)("rbViews").Enabled)
         Assert.True(Find(Of TextBox)("txtSearch").Enabled)
         Assert.True(Find(Of Button)("cmdSearch").Enabled)
