@@ -58,11 +58,8 @@ Public Class SQLDataLayer
 
 
     Public Function GetRS(ByVal strSQLa As String) As Boolean
-        Dim objCommand As SqlCommand
-
         ' Create Adapter:
-        objCommand = New SqlCommand(strSQLa, mobjCN)
-        mobjAdapter = New SqlDataAdapter(objCommand)
+        mobjAdapter = New SqlDataAdapter
 
         ' Create SqlCommand object
         mobjAdapter.SelectCommand = New SqlCommand(strSQLa, mobjCN)
@@ -88,10 +85,6 @@ Public Class SQLDataLayer
                 mintIndex = 0
             Else
                 mintIndex = -1
-            End If
-
-            If BOF And EOF Then
-
             End If
             Return True
         Catch ex As Exception
@@ -189,12 +182,10 @@ Public Class SQLDataLayer
     End Sub
 
     Public Function OpenSP_NonQuery_Exec() As Boolean
-        Dim intRes As Integer
         Try
-            intRes = 0
             ' The connection stays open after this call until Close, so a later call finds it open.
             If mobjCN.State = ConnectionState.Closed Then mobjCN.Open()
-            intRes = mobjCMD.ExecuteNonQuery
+            mobjCMD.ExecuteNonQuery()
             Return True
         Catch ex As Exception
             Return False
@@ -282,7 +273,7 @@ Public Class SQLDataLayer
         ocmd.CommandText = zSQL
         ocmd.Connection = mobjCN
         Try
-            Dim nRows As Integer = ocmd.ExecuteNonQuery()
+            ocmd.ExecuteNonQuery()
             Return True
         Catch ex As Exception
             Return False
@@ -290,9 +281,7 @@ Public Class SQLDataLayer
             ' The connection is closed and dropped, so nothing else can run on this instance
             ' afterwards.
             mobjCN.Close()
-            ocmd = Nothing
             mobjCN = Nothing
-            zSQL = Nothing
         End Try
     End Function
 
