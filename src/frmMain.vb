@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Data.SqlClient
 
 
@@ -142,7 +141,7 @@ Public Class frmMain
         Me.Refresh()
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
         Dim sql As String
-        Dim SearchTable As New DataTable
+        Dim SearchTable As DataTable
         Dim ex As Exception
 
         sql = ""
@@ -171,7 +170,7 @@ Public Class frmMain
         Try
             sqlDL.GetRS(sql)
             ' Takes a copy of the first result table before the data layer is closed and released.
-            SearchTable = (sqlDL.GetRSClone.Tables(0)).Copy
+            SearchTable = sqlDL.GetRSClone.Tables(0).Copy
             sqlDL.Close()
             sqlDL = Nothing
 
@@ -217,15 +216,14 @@ Public Class frmMain
     Public Sub findTextAndHighlight(ByVal searchtext As String, ByVal rtb As System.Windows.Forms.RichTextBox)
         Dim rtb2 As RichTextBox
         Dim RTBLength As Integer
-        Dim LastPosition As Integer
         Dim firstindex As Integer = 0
         Dim lastindex As Integer
-        Dim x As Font
+        Dim boldFont As Font
 
         rtb2 = New RichTextBox
         rtb2.Text = rtb.Text.ToLower
         RTBLength = rtb2.TextLength
-        x = New Drawing.Font(rtb.Font, FontStyle.Bold)
+        boldFont = New Drawing.Font(rtb.Font, FontStyle.Bold)
         ' This is -1 when the term is absent, so the loop body never runs.
         lastindex = rtb2.Text.LastIndexOf(searchtext)
 
@@ -238,7 +236,7 @@ Public Class frmMain
             ' The highlight is set to the term's length rather than relying on the length Find
             ' selected.
             rtb.SelectionLength = searchtext.Length
-            rtb.SelectionFont = x
+            rtb.SelectionFont = boldFont
             rtb.SelectionColor = Color.Black
             rtb.SelectionBackColor = Color.Yellow
             firstindex = rtb2.Text.IndexOf(searchtext, firstindex) + 1
@@ -295,11 +293,9 @@ Public Class frmMain
         Dim lvwItem As ListViewItem
         Dim sql As String = ""
         Dim sql2 As String = ""
-        Dim isPKOpasity As Boolean = False
-        Dim pkTable As DataTable = Nothing
+        Dim indexTable As DataTable = Nothing
         Dim ex As Exception
 
-        isPKOpasity = False
         lvwResult.Items.Clear()
 
         sql = "SELECT TOP (100) PERCENT sys.objects.name, INFORMATION_SCHEMA.COLUMNS.COLUMN_NAME, INFORMATION_SCHEMA.COLUMNS.DATA_TYPE, " & _
@@ -326,10 +322,9 @@ Public Class frmMain
 
             sqlDL2.GetRS(sql2)
             If Not sqlDL2.BOF And Not sqlDL2.EOF Then
-                ' pkTable stays Nothing when there are no index rows, and ISIndex then reports
+                ' indexTable stays Nothing when there are no index rows, and ISIndex then reports
                 ' False for every column.
-                pkTable = New DataTable
-                pkTable = (sqlDL2.GetRSClone.Tables(0)).Copy
+                indexTable = sqlDL2.GetRSClone.Tables(0).Copy
             End If
 
             sqlDL2.Close()
@@ -352,7 +347,7 @@ Public Class frmMain
 
                     ' The column's id is what gets checked against the index column ids; the ordinal
                     ' position differs from it once a column has been dropped.
-                    If ISIndex(pkTable, CInt(sqlDL1.Fields("column_id", Nothing).ToString)) Then
+                    If ISIndex(indexTable, CInt(sqlDL1.Fields("column_id", Nothing).ToString)) Then
                         lvwItem.SubItems.Add("YES")
                     Else
                         lvwItem.SubItems.Add("")
@@ -383,16 +378,16 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Returns True when any row's second field equals zPosition, and False for a Nothing or empty
-    ''' table. Example: rows with ids 1 and 3 and position 3 give True.
+    ''' Returns True when any row's second field equals zColumnId, and False for a Nothing or empty
+    ''' table. Example: rows with ids 1 and 3 and column id 3 give True.
     ''' </summary>
-    Private Function ISIndex(ByVal ztable As DataTable, ByVal zPosition As Integer) As Boolean
+    Private Function ISIndex(ByVal ztable As DataTable, ByVal zColumnId As Integer) As Boolean
 
         Dim row As DataRow
         ISIndex = False
         If Not ztable Is Nothing Then
             For Each row In ztable.Rows
-                If CInt(row(1)) = zPosition Then
+                If CInt(row(1)) = zColumnId Then
                     ISIndex = True
                     Exit For
                 End If
@@ -508,7 +503,6 @@ Public Class frmMain
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
         Dim sql As String
         Dim sptext As String = ""
-        sql = ""
 
         sql = "SELECT sys.all_objects.name, sys.all_sql_modules.definition FROM sys.all_objects INNER JOIN sys.all_sql_modules ON" & _
                 " sys.all_objects.object_id = sys.all_sql_modules.object_id" & _
@@ -546,7 +540,6 @@ Public Class frmMain
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
         Dim sql As String
         Dim sptext As String = ""
-        sql = ""
 
         sql = "SELECT sys.all_objects.name, sys.all_sql_modules.definition FROM sys.all_objects INNER JOIN sys.all_sql_modules ON" & _
                 " sys.all_objects.object_id = sys.all_sql_modules.object_id" & _
@@ -592,8 +585,7 @@ Public Class frmMain
     Private Sub CheckTriggerForSearchText(ByVal zTriggerName As String)
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
         Dim sql As String
-        Dim sptext As String = ""
-        sql = ""
+        Dim triggertext As String = ""
 
         sql = "SELECT sys.objects.name, sys.syscomments.text FROM sys.syscomments INNER JOIN sys.objects ON" & _
                " sys.syscomments.id = sys.objects.object_id WHERE sys.objects.type = 'tr' AND (sys.objects.name = N'" & zTriggerName.Replace("'", "''") & "')"
@@ -602,14 +594,14 @@ Public Class frmMain
         Try
             sqlDL.GetRS(sql)
             While Not sqlDL.BOF And Not sqlDL.EOF
-                sptext &= sqlDL.Fields("text", Nothing).ToString
+                triggertext &= sqlDL.Fields("text", Nothing).ToString
                 sqlDL.MoveNext()
             End While
 
             sqlDL.Close()
             sqlDL = Nothing
 
-            If sptext.ToLower.IndexOf(txtSearch.Text.ToLower) >= 0 Then
+            If triggertext.ToLower.IndexOf(txtSearch.Text.ToLower) >= 0 Then
                 If Not lstList.Items.Contains(zTriggerName) Then
                     lstList.Items.Add(zTriggerName)
                 End If
@@ -631,8 +623,7 @@ Public Class frmMain
     Private Sub PerformTriggerDetails()
         Dim sqlDL As SQLDataLayer = New SQLDataLayer(ConnString)
         Dim sql As String
-        Dim sptext As String = ""
-        sql = ""
+        Dim triggertext As String = ""
 
         sql = "SELECT sys.objects.name, sys.syscomments.text FROM sys.syscomments INNER JOIN sys.objects ON" & _
                " sys.syscomments.id = sys.objects.object_id WHERE sys.objects.type = 'tr'" & _
@@ -642,14 +633,14 @@ Public Class frmMain
         Try
             sqlDL.GetRS(sql)
             While Not sqlDL.BOF And Not sqlDL.EOF
-                sptext &= sqlDL.Fields("text", Nothing).ToString
+                triggertext &= sqlDL.Fields("text", Nothing).ToString
                 sqlDL.MoveNext()
             End While
 
             sqlDL.Close()
             sqlDL = Nothing
 
-            rtbResult.Text = sptext
+            rtbResult.Text = triggertext
             findTextAndHighlight(txtSearch.Text.ToLower, rtbResult)
 
         Catch ex
