@@ -33,7 +33,7 @@ Partial Class frmMain
         Me.rbWA = New System.Windows.Forms.RadioButton()
         Me.lblPassword = New System.Windows.Forms.Label()
         Me.lblServer = New System.Windows.Forms.Label()
-        Me.Label4 = New System.Windows.Forms.Label()
+        Me.lblUser = New System.Windows.Forms.Label()
         Me.lblDatabase = New System.Windows.Forms.Label()
         Me.gbSearch = New System.Windows.Forms.GroupBox()
         Me.cmdSearch = New System.Windows.Forms.Button()
@@ -45,7 +45,7 @@ Partial Class frmMain
         Me.gbLists = New System.Windows.Forms.GroupBox()
         Me.lstList = New System.Windows.Forms.ListBox()
         Me.pnlMain = New System.Windows.Forms.Panel()
-        Me.Label1 = New System.Windows.Forms.Label()
+        Me.lblDonate = New System.Windows.Forms.Label()
         Me.cmdDonate = New System.Windows.Forms.PictureBox()
         Me.cmdHome = New System.Windows.Forms.PictureBox()
         Me.lvwResult = New System.Windows.Forms.ListView()
@@ -71,7 +71,7 @@ Partial Class frmMain
         Me.gbDatabase.Controls.Add(Me.rbWA)
         Me.gbDatabase.Controls.Add(Me.lblPassword)
         Me.gbDatabase.Controls.Add(Me.lblServer)
-        Me.gbDatabase.Controls.Add(Me.Label4)
+        Me.gbDatabase.Controls.Add(Me.lblUser)
         Me.gbDatabase.Controls.Add(Me.lblDatabase)
         Me.gbDatabase.Location = New System.Drawing.Point(8, 48)
         Me.gbDatabase.Name = "gbDatabase"
@@ -162,14 +162,14 @@ Partial Class frmMain
         Me.lblServer.TabIndex = 4
         Me.lblServer.Text = "Server"
         '
-        'Label4
+        'lblUser
         '
-        Me.Label4.AutoSize = True
-        Me.Label4.Location = New System.Drawing.Point(16, 72)
-        Me.Label4.Name = "Label4"
-        Me.Label4.Size = New System.Drawing.Size(60, 13)
-        Me.Label4.TabIndex = 6
-        Me.Label4.Text = "User Name"
+        Me.lblUser.AutoSize = True
+        Me.lblUser.Location = New System.Drawing.Point(16, 72)
+        Me.lblUser.Name = "lblUser"
+        Me.lblUser.Size = New System.Drawing.Size(60, 13)
+        Me.lblUser.TabIndex = 6
+        Me.lblUser.Text = "User Name"
         '
         'lblDatabase
         '
@@ -286,7 +286,7 @@ Partial Class frmMain
         '
         Me.pnlMain.BackColor = System.Drawing.Color.FromArgb(CType(CType(192, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(255, Byte), Integer))
         Me.pnlMain.BorderStyle = System.Windows.Forms.BorderStyle.Fixed3D
-        Me.pnlMain.Controls.Add(Me.Label1)
+        Me.pnlMain.Controls.Add(Me.lblDonate)
         Me.pnlMain.Controls.Add(Me.cmdDonate)
         Me.pnlMain.Controls.Add(Me.cmdHome)
         Me.pnlMain.Location = New System.Drawing.Point(8, 8)
@@ -294,13 +294,13 @@ Partial Class frmMain
         Me.pnlMain.Size = New System.Drawing.Size(784, 32)
         Me.pnlMain.TabIndex = 3
         '
-        'Label1
+        'lblDonate
         '
-        Me.Label1.Location = New System.Drawing.Point(224, 0)
-        Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(446, 30)
-        Me.Label1.TabIndex = 4
-        Me.Label1.Text = "Free software is never free! If you like this tool and want to see more free targ" & _
+        Me.lblDonate.Location = New System.Drawing.Point(224, 0)
+        Me.lblDonate.Name = "lblDonate"
+        Me.lblDonate.Size = New System.Drawing.Size(446, 30)
+        Me.lblDonate.TabIndex = 4
+        Me.lblDonate.Text = "Free software is never free! If you like this tool and want to see more free targ" & _
     "eted tools like this one, please consider sending a one time donation to the aut" & _
     "hors at Miromex Software."
         '
@@ -390,9 +390,9 @@ Partial Class frmMain
     Friend WithEvents pnlMain As System.Windows.Forms.Panel
     Friend WithEvents cmdHome As System.Windows.Forms.PictureBox
     Friend WithEvents cmdDonate As System.Windows.Forms.PictureBox
-    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents lblDonate As System.Windows.Forms.Label
     Friend WithEvents lblServer As System.Windows.Forms.Label
-    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents lblUser As System.Windows.Forms.Label
     Friend WithEvents lblDatabase As System.Windows.Forms.Label
     Friend WithEvents lblPassword As System.Windows.Forms.Label
     Friend WithEvents rbSA As System.Windows.Forms.RadioButton
