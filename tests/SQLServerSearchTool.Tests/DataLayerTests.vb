@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 15: SQLDataLayer's calls against the SQL Server stand-in, each effect read back from the
+''' SQLDataLayer's calls against the SQL Server stand-in, each effect read back from the
 ''' database.
 ''' </summary>
 Public Class DataLayerTests

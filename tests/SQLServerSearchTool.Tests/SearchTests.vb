@@ -123,7 +123,7 @@ Public Class SearchTests
     End Sub
 
     ''' <summary>
-    ''' Job 3: tests/run signs in as the Windows login searchtest (kinit) in the stand-in's realm.
+    ''' tests/run signs in as the Windows login searchtest (kinit) in the stand-in's realm.
     ''' </summary>
     <Fact>
     Public Sub WindowsAuthenticationUsesTheSignedInLogin()
