@@ -122,11 +122,7 @@ Public Class SQLDataLayer
     ''' </summary>
     Public Sub Parameters(ByVal strNameA As String, ByVal objTypeA As SqlDbType, ByVal objValueA As Object, Optional ByVal intSizeA As Integer = 0)
         ' YOU WILL NEED TO MANUALY RUN "OpenSPexec()
-        If intSizeA = 0 Then
-            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA).Value = If(objValueA, DBNull.Value)
-        Else
-            mobjAdapter.SelectCommand.Parameters.Add(strNameA, objTypeA, intSizeA).Value = If(objValueA, DBNull.Value)
-        End If
+        AddParameter(mobjAdapter.SelectCommand.Parameters, strNameA, objTypeA, objValueA, intSizeA)
     End Sub
 
     Public Function OpenSPexec() As Boolean
@@ -174,10 +170,17 @@ Public Class SQLDataLayer
 
     Public Sub Parameters_NonQuery(ByVal strNameA As String, ByVal objTypeA As SqlDbType, ByVal objValueA As Object, Optional ByVal intSizeA As Integer = 0)
         ' YOU WILL NEED TO MANUALY RUN "OpenSP_NonQuery_Exec()
+        AddParameter(mobjCMD.Parameters, strNameA, objTypeA, objValueA, intSizeA)
+    End Sub
+
+    ''' <summary>
+    ''' Serves Parameters and Parameters_NonQuery, with the same sizes; Nothing goes as a database null.
+    ''' </summary>
+    Private Shared Sub AddParameter(ByVal objParametersA As SqlParameterCollection, ByVal strNameA As String, ByVal objTypeA As SqlDbType, ByVal objValueA As Object, ByVal intSizeA As Integer)
         If intSizeA = 0 Then
-            mobjCMD.Parameters.Add(strNameA, objTypeA).Value = If(objValueA, DBNull.Value)
+            objParametersA.Add(strNameA, objTypeA).Value = If(objValueA, DBNull.Value)
         Else
-            mobjCMD.Parameters.Add(strNameA, objTypeA, intSizeA).Value = If(objValueA, DBNull.Value)
+            objParametersA.Add(strNameA, objTypeA, intSizeA).Value = If(objValueA, DBNull.Value)
         End If
     End Sub
 
