@@ -4,7 +4,7 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs 1 and 14: the start through My.Application, and the links.
+''' The start through My.Application, and the links.
 ''' </summary>
 Public Class FormTests
 

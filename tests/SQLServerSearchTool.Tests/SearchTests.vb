@@ -1,10 +1,9 @@
 Imports System.Data.SqlClient
-Imports System.Drawing
 
 ''' <summary>
-''' Jobs 2 to 13 through frmMain's controls, against the SQL Server stand-in (stubs/) on the test
-''' database that tests/run makes. The term "zebra" stands in two objects of each kind, once in
-''' another case; "okapi" stands nowhere.
+''' The connection and search jobs through frmMain's controls, against the SQL Server stand-in
+''' (stubs/) on the test database that tests/run makes. The term "zebra" stands in two objects of
+''' each kind, once in another case; "okapi" stands nowhere.
 ''' </summary>
 Public Class SearchTests
     Implements IDisposable
